@@ -1,4 +1,4 @@
-Imports MIDETRA.DTM.GUI.Interface.Remoting.IGUIObserver
+Imports GuiManEventType = MIDETRA.DTM.GUI.Interface.Remoting.IGUIObserver.GuiManEventType
 Imports MIDETRA.DTM.GUI.Interface.Remoting
 #Region "Imports"
 

@@ -81,6 +81,8 @@ Public Class CDtmActiveXInterface
 
     Private Sub PostInitializeComponent()
         m_Tracer = New CMethodTracer(Nothing)
+        m_ctrlPrepareToReleaseTimer = New Timer()
+        AddHandler m_ctrlPrepareToReleaseTimer.Tick, AddressOf Me.PrepareToReleaseTimerEvent
     End Sub
 
     ''' <summary>

@@ -100,7 +100,7 @@ Namespace Remoting
             Return DirectCast(lResult, Boolean)
         End Function
 
-        Public Function DeregisterGroup(ByVal astrGroupId As String, ByVal astrAspect As String, ByVal aTrigger As MIDETRA.DTM.GUI.Interface.Remoting.IGUIObserver, ByVal abNotify As Boolean) As Boolean
+        Public Function DeregisterGroup(ByVal astrGroupId As String, ByVal astrAspect As String, ByVal aTrigger As MIDETRA.DTM.GUI.Interface.Remoting.IGUIObserver, ByVal abNotify As Boolean) As Boolean Implements IGUIMirror.DeregisterGroup
             Static lSetter As RegisterDeregisterGroupDelegate = AddressOf Me.m_Mirror.DeregisterGroup
             Dim lResult As Object
 
@@ -161,7 +161,7 @@ Namespace Remoting
             Return DirectCast(lResult, Boolean)
         End Function
 
-        Public Function RegisterGroup(ByVal astrGroupId As String, ByVal astrAspect As String, ByVal aTrigger As MIDETRA.DTM.GUI.Interface.Remoting.IGUIObserver, ByVal abNotify As Boolean) As Boolean
+        Public Function RegisterGroup(ByVal astrGroupId As String, ByVal astrAspect As String, ByVal aTrigger As MIDETRA.DTM.GUI.Interface.Remoting.IGUIObserver, ByVal abNotify As Boolean) As Boolean Implements IGUIMirror.RegisterGroup
             Static lSetter As RegisterDeregisterGroupDelegate = AddressOf Me.m_Mirror.RegisterGroup
             Dim lResult As Object
 
