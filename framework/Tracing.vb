@@ -27,10 +27,6 @@ Namespace MIDETRA.DTM.Global.Tracing
         Inherits MarshalByRefObject
 
         Private m_TraceService As ITracer
-        ''' <summary>
-        ''' The methods entered and not yet left, so LeaveMethod can name its method.
-        ''' </summary>
-        Private m_Methods As New Stack(Of String)
 
         Public Sub New(ByVal aTraceService As ITracer)
             m_TraceService = aTraceService
@@ -60,25 +56,17 @@ Namespace MIDETRA.DTM.Global.Tracing
         End Sub
 
         Public Sub EnterMethod(ByVal aMethod As MethodBase, ByVal ParamArray aParameters() As Object)
-            Dim lName As String = MethodName(aMethod)
-            SyncLock m_Methods
-                m_Methods.Push(lName)
-            End SyncLock
             Dim lParameters As New List(Of String)
             If aParameters IsNot Nothing Then
                 For Each lParameter As Object In aParameters
                     lParameters.Add(If(lParameter Is Nothing, "Nothing", lParameter.ToString()))
                 Next
             End If
-            Write(ITracer.RTSeverity.Info, lName + " enters method (" + String.Join(", ", lParameters) + ")")
+            Write(ITracer.RTSeverity.Info, MethodName(aMethod) + " enters method (" + String.Join(", ", lParameters) + ")")
         End Sub
 
         Public Sub LeaveMethod(ByVal aResult As Object)
-            Dim lName As String = "<unknown>"
-            SyncLock m_Methods
-                If m_Methods.Count > 0 Then lName = m_Methods.Pop()
-            End SyncLock
-            Write(ITracer.RTSeverity.Info, lName + " leaves method, result " + If(aResult Is Nothing, "Nothing", aResult.ToString()))
+            Write(ITracer.RTSeverity.Info, "leaves method, result " + If(aResult Is Nothing, "Nothing", aResult.ToString()))
         End Sub
 
         Public Sub ReportException(ByVal aEx As Exception, ByVal aMethod As MethodBase)

@@ -82,6 +82,14 @@ Public Class CTestFrame
         Assert.True(aCondition())
     End Sub
 
+    Public Shared Sub Wait(ByVal anMilliseconds As Integer)
+        Dim lEnd As DateTime = DateTime.Now.AddMilliseconds(anMilliseconds)
+        While DateTime.Now < lEnd
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+    End Sub
+
     Public Shared Function Box(ByVal aControl As Control, ByVal astrName As String) As TextBox
         Return CType(aControl.Controls.Find(astrName, True)(0), TextBox)
     End Function

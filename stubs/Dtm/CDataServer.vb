@@ -232,6 +232,7 @@ Namespace MIDETRA.DTM.DeviceDTM.Business
                     SendEvent(IGUIObserver.GuiManEventType.SetGUIProcessProgress, New Object() {astrGuiId, CShort(50), False})
                     aRequest()
                     CommunicationInProgress = False
+                    SendEvent(IGUIObserver.GuiManEventType.GuiStatesUpdate)
                     SendEvent(IGUIObserver.GuiManEventType.SetGUIProcessProgress, New Object() {astrGuiId, CShort(100), False})
                 End Sub)
         End Sub
