@@ -245,7 +245,7 @@ Namespace MIDETRA.DTM.Remoting
             ThreadPool.QueueUserWorkItem( _
                 Sub(lState As Object)
                     Try
-                        lResult = aDelegate.DynamicInvoke(aArgs)
+                        lResult = Invoke(aDelegate, aArgs)
                     Catch ex As Exception
                         TraceError(If(ex.InnerException, ex).Message)
                         lResult = aDefault
@@ -270,13 +270,21 @@ Namespace MIDETRA.DTM.Remoting
                 ThreadPool.QueueUserWorkItem( _
                     Sub(lState As Object)
                         Try
-                            aDelegate.DynamicInvoke(aArgs)
+                            Invoke(aDelegate, aArgs)
                         Catch ex As Exception
                             TraceError(If(ex.InnerException, ex).Message)
                         End Try
                     End Sub)
             End If
         End Sub
+
+        ''' <summary>
+        ''' Calls the delegate through its own Invoke method. Mono fails to reflect on the interface
+        ''' methods of a remote object when DynamicInvoke would.
+        ''' </summary>
+        Private Shared Function Invoke(ByVal aDelegate As [Delegate], ByVal aArgs() As Object) As Object
+            Return aDelegate.GetType().GetMethod("Invoke").Invoke(aDelegate, aArgs)
+        End Function
 
         Protected Sub TraceError(ByVal aMessage As String)
             Trace.WriteLine(Me.GetType().Name + " ERROR: " + aMessage)

@@ -23,6 +23,11 @@ End Class
 ''' The jobs of the screen with the DTM in the same AppDomain, as the frame joins them.
 ''' </summary>
 Public Class ScreenTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        CTestFrame.DisposeScreens()
+    End Sub
 
     <Fact()> Public Sub Open_ShowsTheRootGroup_LocksTheData_AndFillsTheStatusBar()
         Dim lFrame As CTestFrame = CTestFrame.Create(False)
@@ -80,19 +85,21 @@ Public Class ScreenTests
         Assert.Contains("CDtmActiveXInterface.Init  leaves method", lListener.Text.ToString())
     End Sub
 
-    <Fact()> Public Sub Apply_SavesTheEdit_AndUpdatesTheScreen()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub Apply_SavesTheEdit_AndUpdatesTheScreen(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Offline Parameter")
         CTestFrame.Edit(lControl, "Tag", "TT-102")
-        Assert.Equal("Modified", CTestFrame.Panel(lControl, 3).Label.Text)
+        CTestFrame.Pump(Function() CTestFrame.Panel(lControl, 3).Label.Text = "Modified")
         CTestFrame.Click(lControl, "Apply")
         Assert.Equal("TT-102", lFrame.Device.Parameter("Tag").PersistentValue(Nothing))
-        Assert.Equal("Loaded", CTestFrame.Panel(lControl, 3).Label.Text)
+        CTestFrame.Pump(Function() CTestFrame.Panel(lControl, 3).Label.Text = "Loaded")
         Assert.Empty(lFrame.Messages)
     End Sub
 
-    <Fact()> Public Sub OK_AppliesAndAsksToClose_ThenReleasesWithoutAPrompt()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub OK_AppliesAndAsksToClose_ThenReleasesWithoutAPrompt(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Offline Parameter", "A")
         CTestFrame.Edit(lControl, "Tag", "TT-103")
         CTestFrame.Click(lControl, "OK")
@@ -104,9 +111,9 @@ Public Class ScreenTests
         Assert.Equal(0, lFrame.Device.RegisteredGuiCount)
     End Sub
 
-    <Theory(), InlineData(DialogResult.Yes, "60", "60", True), InlineData(DialogResult.No, "50.0", "50.0", True), InlineData(DialogResult.Cancel, "60", "50.0", False)> _
-    Public Sub Cancel_AsksWhetherToApply_AndEachAnswerActs(ByVal aAnswer As DialogResult, ByVal astrShown As String, ByVal astrSaved As String, ByVal abCloses As Boolean)
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(DialogResult.Yes, "60", "60", True), InlineData(DialogResult.No, "50.0", "50.0", True), InlineData(DialogResult.Cancel, "60", "50.0", False), InlineData(DialogResult.No, "50.0", "50.0", True, True)> _
+    Public Sub Cancel_AsksWhetherToApply_AndEachAnswerActs(ByVal aAnswer As DialogResult, ByVal astrShown As String, ByVal astrSaved As String, ByVal abCloses As Boolean, Optional ByVal abRemote As Boolean = False)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Offline Parameter")
         CTestFrame.Edit(lControl, "Upper", "60")
         lFrame.Answers.Enqueue(aAnswer)
@@ -145,21 +152,23 @@ Public Class ScreenTests
         Assert.Empty(lFrame.CloseRequests)
     End Sub
 
-    <Fact()> Public Sub SecondScreen_OpensLocked_AndTakesTheLockWhenTheFirstCloses()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub SecondScreen_OpensLocked_AndTakesTheLockWhenTheFirstCloses(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lFirst As CTestControl = lFrame.Open("Offline Parameter", "A")
         Dim lSecond As CTestControl = lFrame.Open("Offline Parameter", "B")
         Assert.True(CTestFrame.Box(lSecond, "Tag").ReadOnly)
         Assert.Equal("Data set (locked)", CTestFrame.Panel(lSecond, 2).Label.Text)
         lFrame.Answers.Enqueue(DialogResult.Yes)
         Assert.True(CTestFrame.Close(lFirst))
+        CTestFrame.Pump(Function() Not CTestFrame.Box(lSecond, "Tag").ReadOnly)
         Assert.Equal(New String() {"The data were released by another user. Take the lock?"}, lFrame.Messages)
-        Assert.False(CTestFrame.Box(lSecond, "Tag").ReadOnly)
         Assert.NotNull(lFrame.Device.Lock)
     End Sub
 
-    <Fact()> Public Sub StatusEvents_ChangeWhatThePanelsShow()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub StatusEvents_ChangeWhatThePanelsShow(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Offline Parameter")
         lFrame.Device.ConnectionState = ConnectionStates.Disturbed
         lFrame.Device.SendEvent(GuiEvent.SetGUIConnectionState)
@@ -176,8 +185,9 @@ Public Class ScreenTests
         Assert.Equal("Communication", CTestFrame.Panel(lControl, 1).Label.ToolTipText)
     End Sub
 
-    <Fact()> Public Sub OnlineFunction_ReadsItsGroup_AndWritesItWhenTheDtmAsks()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub OnlineFunction_ReadsItsGroup_AndWritesItWhenTheDtmAsks(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         lFrame.Device.DeviceValue("Damping") = "2.0"
         Dim lControl As CTestControl = lFrame.Open("Online Parameter")
         CTestFrame.Pump(Function() CTestFrame.Box(lControl, "Damping").Text = "2.0")
@@ -200,8 +210,9 @@ Public Class ScreenTests
         Assert.Equal("Connected", CTestFrame.Panel(lControl, 0).Label.Text)
     End Sub
 
-    <Fact()> Public Sub CyclicRefresh_UpdatesTheValues_ForItsOwnRefreshIdOnly()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub CyclicRefresh_UpdatesTheValues_ForItsOwnRefreshIdOnly(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Online Parameter")
         CTestFrame.Pump(Function() CTestFrame.Box(lControl, "PV").Text = "20.5")
         Dim lRefreshId As String = lControl.GetGuiNodeId()
@@ -216,8 +227,9 @@ Public Class ScreenTests
         Assert.Equal("33.3", CTestFrame.Box(lControl, "PV").Text)
     End Sub
 
-    <Fact()> Public Sub LanguageChange_SwitchesTheTexts()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub LanguageChange_SwitchesTheTexts(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Offline Parameter")
         lFrame.Device.ChangeLanguage(1031)
         Assert.Equal("Abbrechen", lControl.Controls.Find("Cancel", True)(0).Text)
@@ -225,8 +237,9 @@ Public Class ScreenTests
         Assert.Equal("TT-101", CTestFrame.Box(lControl, "Tag").Text)
     End Sub
 
-    <Fact()> Public Sub DtmEvents_DisableEnableLock_AndRequestTheClose()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub DtmEvents_DisableEnableLock_AndRequestTheClose(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Offline Parameter", "A")
         lFrame.Device.SendEvent(GuiEvent.GuiDisable)
         Assert.False(lControl.Enabled)
@@ -239,15 +252,16 @@ Public Class ScreenTests
         Assert.True(CTestFrame.Close(lControl))
     End Sub
 
-    <Fact()> Public Sub DtmEvents_CommitAndRereadTheValues()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub DtmEvents_CommitAndRereadTheValues(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Offline Parameter")
         CTestFrame.Box(lControl, "Tag").Text = "TT-104"
         CTestFrame.Box(lControl, "Tag").Modified = True
         lFrame.Device.SendEvent(GuiEvent.ValidateHmi)
         Assert.Equal("TT-104", lFrame.Device.Parameter("Tag").Value)
         lFrame.Device.SendEvent(GuiEvent.DoneEnterExitServiceMode, True)
-        Assert.Equal("Loaded", CTestFrame.Panel(lControl, 3).Label.Text)
+        CTestFrame.Pump(Function() CTestFrame.Panel(lControl, 3).Label.Text = "Loaded")
         lFrame.Device.Parameter("Tag").Value = "TT-105"
         lFrame.Device.SendEvent(GuiEvent.DoneCyclicExchange)
         Assert.Equal("TT-105", CTestFrame.Box(lControl, "Tag").Text)
@@ -255,8 +269,9 @@ Public Class ScreenTests
         Assert.Equal("TT-105", lFrame.Device.Parameter("Tag").PersistentValue(Nothing))
     End Sub
 
-    <Fact()> Public Sub Apply_WithTrue_ValidatesGlobally_ThenUpdates()
-        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+    <Theory(), InlineData(False), InlineData(True)> _
+    Public Sub Apply_WithTrue_ValidatesGlobally_ThenUpdates(ByVal abRemote As Boolean)
+        Dim lFrame As CTestFrame = CTestFrame.Create(abRemote)
         Dim lControl As CTestControl = lFrame.Open("Offline Parameter")
         lFrame.Device.SetValue("Upper", "500")
         Assert.Equal(SystemColors.Window, CTestFrame.Box(lControl, "Upper").BackColor)

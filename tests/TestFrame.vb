@@ -22,6 +22,7 @@ Public Class CTestFrame
     Public CloseRequests As New List(Of String)
     Public Config As New Hashtable
     Public Dtm As CDtmInterface
+    Private Shared s_Screens As New List(Of Control)
 
     Public Shared Function Create(ByVal aRemote As Boolean) As CTestFrame
         Dim lFrame As New CTestFrame
@@ -55,6 +56,7 @@ Public Class CTestFrame
         Dim lForm As New Form
         lForm.Controls.Add(lControl)
         lForm.Show()
+        s_Screens.Add(lControl)
         Assert.True(lControl.Init(If(astrInvokeId, Guid.NewGuid().ToString()), astrFunctionCall, Dtm))
         Return lControl
     End Function
@@ -69,6 +71,20 @@ Public Class CTestFrame
         lForm.Dispose()
         Return True
     End Function
+
+    ''' <summary>
+    ''' Disposes the windows a test left open, so no screen outlives its test.
+    ''' </summary>
+    Public Shared Sub DisposeScreens()
+        For Each lControl As Control In s_Screens
+            If Not lControl.IsDisposed Then
+                Dim lForm As Form = lControl.FindForm()
+                lControl.Dispose()
+                lForm.Dispose()
+            End If
+        Next
+        s_Screens.Clear()
+    End Sub
 
     ''' <summary>
     ''' Handles window messages until the condition holds, and asserts it.
