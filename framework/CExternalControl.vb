@@ -20,7 +20,6 @@ Namespace MIDETRA.DTM.GUI.Controls
         ''' </summary>
         Protected Function Create(ByVal aGuiId As String) As Boolean
             m_Control = TryCast(m_FunctionDepend.Execute(), Control)
-            If m_Control IsNot Nothing Then m_Control.Name = aGuiId
             Return m_Control IsNot Nothing
         End Function
 

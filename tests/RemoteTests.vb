@@ -32,15 +32,6 @@ Public Class RemoteTests
     End Class
 
     ''' <summary>
-    ''' The data server's proxy, joined as the presentation joins it.
-    ''' </summary>
-    Private Shared Function Connect(ByVal aFrame As CTestFrame) As CRemoteDataServer
-        Dim lServer As New CRemoteDataServer
-        Assert.True(lServer.CreateFromStub(New CRemoteService().ConnectRootStub(aFrame.Dtm)))
-        Return lServer
-    End Function
-
-    ''' <summary>
     ''' Every property of the interface without parameters and of a plain type reads the same
     ''' through the proxy as on the served object.
     ''' </summary>
@@ -69,7 +60,7 @@ Public Class RemoteTests
 
     <Fact()> Public Sub DataServerProxies_ForwardWhatTheServedObjectsHold()
         Dim lFrame As CTestFrame = CTestFrame.Create(True)
-        Dim lServer As CRemoteDataServer = Connect(lFrame)
+        Dim lServer As CRemoteDataServer = lFrame.Proxy()
         Dim lServed As IGUIDataServer = lFrame.Device
         Assert.True(lServer.IsRemote)
         Assert.Equal("Cancel", lServer.GetLanguageText("GuiBtnCancel"))
@@ -101,7 +92,7 @@ Public Class RemoteTests
 
     <Fact()> Public Sub MirrorProxy_ForwardsToTheServedMirror()
         Dim lFrame As CTestFrame = CTestFrame.Create(True)
-        Dim lMirror As IGUIMirror = Connect(lFrame).Mirror
+        Dim lMirror As IGUIMirror = lFrame.Proxy().Mirror
         Assert.Equal(lFrame.Device.Mirror.UserLevel, lMirror.UserLevel)
         Assert.Equal(UserRoleStates.Maintenance, lMirror.UserRole)
         Assert.True(lMirror.IsValidActiveXFunctionCall("Offline Parameter"))
@@ -131,7 +122,7 @@ Public Class RemoteTests
 
     <Fact()> Public Sub ParameterTreeProxies_ForwardWhatTheServedTreeHolds()
         Dim lFrame As CTestFrame = CTestFrame.Create(True)
-        Dim lNode As IGUINavigationNode = Connect(lFrame).Mirror.GetRootGroupOfFunction("1")
+        Dim lNode As IGUINavigationNode = lFrame.Proxy().Mirror.GetRootGroupOfFunction("1")
         Dim lServed As IGUINavigationNode = lFrame.Device.Group("Parameters")
         AssertForwarded(GetType(IGUINavigationNode), lServed, lNode)
         Assert.Equal(lServed.ToolTipText("Upper"), lNode.ToolTipText("Upper"))
@@ -154,7 +145,7 @@ Public Class RemoteTests
 
     <Fact()> Public Sub EnvironmentProxy_AsksTheFrame_OrShowsItsOwnBoxWhenSetSo()
         Dim lFrame As CTestFrame = CTestFrame.Create(True)
-        Dim lEnvironment As IGUIAppEnvironment = Connect(lFrame).Mirror.Environment
+        Dim lEnvironment As IGUIAppEnvironment = lFrame.Proxy().Mirror.Environment
         AssertForwarded(GetType(IGUIAppEnvironment), lFrame.Device.Environment, lEnvironment)
         lFrame.Config("Key") = "Value"
         Assert.Equal("Value", lEnvironment.GetConfigValue("Key", ""))

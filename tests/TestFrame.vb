@@ -44,6 +44,15 @@ Public Class CTestFrame
         End Get
     End Property
 
+    ''' <summary>
+    ''' The data server's proxy, joined as the presentation joins it.
+    ''' </summary>
+    Public Function Proxy() As MIDETRA.DTM.DeviceDTM.Presentation.Remoting.CRemoteDataServer
+        Dim lServer As New MIDETRA.DTM.DeviceDTM.Presentation.Remoting.CRemoteDataServer
+        Assert.True(lServer.CreateFromStub(New MIDETRA.DTM.Remoting.CRemoteService().ConnectRootStub(Dtm)))
+        Return lServer
+    End Function
+
     Public Overrides Function InitializeLifetimeService() As Object
         Return Nothing
     End Function

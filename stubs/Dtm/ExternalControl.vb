@@ -268,10 +268,12 @@ Namespace MIDETRA.DTM.DeviceDTM.Business
 
         ''' <summary>
         ''' A control that shows the value of the item named by the argument "Item", updated by
-        ''' the environment's communication as the device is read.
+        ''' the environment's communication as the device is read;
+        ''' Nothing for an item that is no parameter of the device.
         ''' </summary>
         Public Shared Function ShowMeasuredValue(ByVal aArgs As IFunctionArgumentEx(), ByVal aEnvironment As IAppEnvironment) As Object
             Dim lItem As String = aArgs(0).Value
+            If aEnvironment.GetObjectFromToken(lItem) Is Nothing Then Return Nothing
             Dim lLabel As New Label With {.Name = "MeasuredValue", .Text = "---", .TextAlign = ContentAlignment.MiddleCenter}
             lLabel.Font = New Font(lLabel.Font.FontFamily, 28, FontStyle.Bold)
             Dim lCommunication As ICommunication = aEnvironment.Communication
