@@ -261,21 +261,18 @@ Namespace MIDETRA.DTM.Remoting
         End Function
 
         ''' <summary>
-        ''' Runs the delegate on a worker thread; waits for it only when asked to.
+        ''' Runs the delegate on a worker thread without waiting for it (callers pass False for
+        ''' abWaitForCompletion); an exception is traced.
         ''' </summary>
         Protected Sub AsyncInvoke(ByVal aDelegate As [Delegate], ByVal aArgs() As Object, ByVal abWaitForCompletion As Boolean)
-            If abWaitForCompletion Then
-                AsyncCompletedInvoke(aDelegate, aArgs, Nothing)
-            Else
-                ThreadPool.QueueUserWorkItem( _
-                    Sub(lState As Object)
-                        Try
-                            Invoke(aDelegate, aArgs)
-                        Catch ex As Exception
-                            TraceError(If(ex.InnerException, ex).Message)
-                        End Try
-                    End Sub)
-            End If
+            ThreadPool.QueueUserWorkItem( _
+                Sub(lState As Object)
+                    Try
+                        Invoke(aDelegate, aArgs)
+                    Catch ex As Exception
+                        TraceError(If(ex.InnerException, ex).Message)
+                    End Try
+                End Sub)
         End Sub
 
         ''' <summary>

@@ -99,21 +99,24 @@ Public Class CTestFrame
     ''' Handles window messages until the condition holds, and asserts it.
     ''' </summary>
     Public Shared Sub Pump(ByVal aCondition As Func(Of Boolean), Optional ByVal anMilliseconds As Integer = 5000)
+        Assert.True(PumpUntil(aCondition, anMilliseconds))
+    End Sub
+
+    ''' <summary>
+    ''' Handles window messages for the given time.
+    ''' </summary>
+    Public Shared Sub Wait(ByVal anMilliseconds As Integer)
+        PumpUntil(Function() False, anMilliseconds)
+    End Sub
+
+    Private Shared Function PumpUntil(ByVal aCondition As Func(Of Boolean), ByVal anMilliseconds As Integer) As Boolean
         Dim lEnd As DateTime = DateTime.Now.AddMilliseconds(anMilliseconds)
         While Not aCondition() AndAlso DateTime.Now < lEnd
             Application.DoEvents()
             Thread.Sleep(10)
         End While
-        Assert.True(aCondition())
-    End Sub
-
-    Public Shared Sub Wait(ByVal anMilliseconds As Integer)
-        Dim lEnd As DateTime = DateTime.Now.AddMilliseconds(anMilliseconds)
-        While DateTime.Now < lEnd
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        End While
-    End Sub
+        Return aCondition()
+    End Function
 
     Public Shared Function Box(ByVal aControl As Control, ByVal astrName As String) As TextBox
         Return CType(aControl.Controls.Find(astrName, True)(0), TextBox)
