@@ -10,7 +10,7 @@ Public Class StartTests
         AddHandler lTimer.Tick, _
             Sub()
                 Dim lForm As Form = Application.OpenForms.OfType(Of FdtFrame.CFrameForm)().FirstOrDefault()
-                If lForm Is Nothing Then Return
+                If lForm Is Nothing OrElse lForm.Controls.Find("Tag", True).Length = 0 Then Return
                 lTimer.Stop()
                 lShown = CTestFrame.Box(lForm, "Tag").Text
                 lForm.Close()
