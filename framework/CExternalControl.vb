@@ -41,9 +41,14 @@ Namespace MIDETRA.DTM.GUI.Controls
         Public Overridable Sub SetLanguage(ByVal astrLanguage As String)
         End Sub
 
-        Protected Sub UpdateData(ByVal aValue As Boolean)
-            If m_Control IsNot Nothing Then m_Control.Refresh()
-        End Sub
+        ''' <summary>
+        ''' Redraws the control; False when there is none.
+        ''' </summary>
+        Protected Function UpdateData(ByVal aValue As Boolean) As Boolean
+            If m_Control Is Nothing Then Return False
+            m_Control.Refresh()
+            Return True
+        End Function
     End Class
 
 End Namespace

@@ -294,6 +294,7 @@ Public Class CDtmActiveXInterface
             proxy = remoteService.ConnectRootStub(remoteDtm)
 
             If (proxy Is Nothing) Then
+                remoteService.DisConnect()
                 Return Nothing
             End If
 
@@ -301,6 +302,7 @@ Public Class CDtmActiveXInterface
             mirror = New Remoting.CRemoteDataServer
 
             If (Not mirror.CreateFromStub(proxy)) Then
+                remoteService.DisConnect()
                 Return Nothing
             End If
 
@@ -495,8 +497,8 @@ Public Class CDtmActiveXInterface
             ' An empty invoke id means the GUI was never initialised or has already been
             ' terminated, so release is allowed with nothing to do.
             If m_InvokeId <> "" Then
-                ' Data is applied before the GUI is exited. If either step returns False, the host
-                ' is told not to release and the GUI stays open.
+                ' Data is applied before the GUI is exited. If either step returns False or throws,
+                ' the host is told not to release and the GUI stays open.
                 If Not ApplyToDataSource(m_CloseRequestedByActionArea) Then
                     PrepareToRelease = False
                     Exit Function
@@ -510,6 +512,7 @@ Public Class CDtmActiveXInterface
                 PrepareToRelease = True
             End If
         Catch ex As Exception
+            PrepareToRelease = False
             TracerReportException(ex, System.Reflection.MethodInfo.GetCurrentMethod)
         Finally
             TracerLeaveMethod(PrepareToRelease, MethodInfo.GetCurrentMethod)
@@ -625,7 +628,7 @@ Public Class CDtmExternalControl
     End Sub
 
     Public Function UpdateData() As Boolean Implements IGUIDataControl.UpdateData
-        MyBase.UpdateData(False)
+        Return MyBase.UpdateData(False)
     End Function
 
 End Class

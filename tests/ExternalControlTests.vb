@@ -62,11 +62,31 @@ Public Class ExternalControlTests
 
     <Fact()> Public Sub CreateFromInterface_GivesNothing_ForAnotherKind_OrAFunctionWithoutAControl()
         Dim lFrame As CTestFrame = CTestFrame.Create(True)
+        Dim lShown As CDtmExternalControl = CType(CDtmExternalControl.CreateFromInterface(ExternalControl(lFrame.Proxy()), "A"), CDtmExternalControl)
+        Assert.True(lShown.UpdateData())
+        lShown.Close()
         Assert.Null(CDtmExternalControl.CreateFromInterface(New COtherControl, "A"))
         ExternalControl(lFrame.Device).FunctionDepend.DetachArgs(New IFunctionArgumentEx() {New CFunctionArgument("Item", "NoSuchItem")})
         Dim lExternal As IDtmExternalControl = ExternalControl(lFrame.Proxy())
         Assert.Null(lExternal.FunctionDepend.Execute())
         Assert.Null(CDtmExternalControl.CreateFromInterface(lExternal, "A"))
+    End Sub
+
+    ''' <summary>
+    ''' A private function that changes its argument and shows nothing.
+    ''' </summary>
+    Public Shared Function MarkTheItem(ByVal aArgs As IFunctionArgumentEx(), ByVal aEnvironment As IAppEnvironment) As Object
+        aArgs(0).Value = "Marked"
+        Return Nothing
+    End Function
+
+    <Fact()> Public Sub Execute_HandsTheArgumentsBack_AlsoWhenTheFunctionShowsNothing()
+        Dim lFrame As CTestFrame = CTestFrame.Create(False)
+        Dim lInfo As IDictionary = ExternalControl(lFrame.Device).FunctionDepend.GetFunctionInfo()
+        lInfo("ModuleName") = System.IO.Path.GetFileName(GetType(ExternalControlTests).Assembly.Location)
+        lInfo("Name") = "MarkTheItem"
+        Assert.Null(ExternalControl(lFrame.Proxy()).FunctionDepend.Execute())
+        Assert.Equal("Marked", ExternalControl(lFrame.Device).FunctionDepend.AttachArgs()(0).Value)
     End Sub
 
     <Fact()> Public Sub RaiseEvents_StopAtAnUnknownStatement()

@@ -124,6 +124,7 @@ Public Class ScreenTests
         Assert.Equal(astrSaved, lFrame.Device.Parameter("Upper").PersistentValue(Nothing))
         Assert.Equal(abCloses, lFrame.CloseRequests.Count = 1)
         If Not abCloses Then
+            Assert.False(CTestFrame.Close(lControl))
             lFrame.Answers.Enqueue(DialogResult.Cancel)
             Assert.False(CTestFrame.Close(lControl))
         End If

@@ -92,10 +92,12 @@ Public Class CRemoteCommunication
 	''' so a later Create builds a new one.
 	''' </summary>
 	Protected Sub Disconnect()
-		If Not m_Communications.Contains(m_strKey) Then Exit Sub
-		Dim lComm As CRemoteCommunication = CType(m_Communications(m_strKey), CRemoteCommunication)
-		CType(lComm, CRemoteObject).IDisposable_Dispose()
-		m_Communications.Remove(m_strKey)
+		SyncLock m_Communications
+			If Not m_Communications.Contains(m_strKey) Then Exit Sub
+			Dim lComm As CRemoteCommunication = CType(m_Communications(m_strKey), CRemoteCommunication)
+			CType(lComm, CRemoteObject).IDisposable_Dispose()
+			m_Communications.Remove(m_strKey)
+		End SyncLock
 	End Sub
 
 	''' <summary>
@@ -113,15 +115,17 @@ Public Class CRemoteCommunication
 	''' again.
 	''' </summary>
 	Public Shared Function Create(ByVal astrKey As String, ByVal aCreator As CRemoteProxy) As CRemoteCommunication
-		If m_Communications.Contains(astrKey) Then
-			Return CType(m_Communications(astrKey), CRemoteCommunication)
-		End If
-		Dim lComm As New CRemoteCommunication(astrKey, aCreator)
+		SyncLock m_Communications
+			If m_Communications.Contains(astrKey) Then
+				Return CType(m_Communications(astrKey), CRemoteCommunication)
+			End If
+			Dim lComm As New CRemoteCommunication(astrKey, aCreator)
 
-		If lComm.CreateRemote Then
-			m_Communications.Add(astrKey, lComm)
-			Return lComm
-		End If
+			If lComm.CreateRemote Then
+				m_Communications.Add(astrKey, lComm)
+				Return lComm
+			End If
+		End SyncLock
 		Return Nothing
 	End Function
 

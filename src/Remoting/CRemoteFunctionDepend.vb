@@ -100,7 +100,8 @@ Public Class CRemoteFunctionDepend
 	End Sub
 
 	''' <summary>
-	''' Attaches the arguments and runs the function locally with the environment proxy. A value is
+	''' Attaches the arguments, runs the function locally with the environment proxy and detaches
+	''' the arguments again, whatever the function returns. A value is
 	''' returned only when its data type is Object; otherwise the result is Nothing.
 	''' </summary>
 	Public Function Execute() As Object Implements IFunctionDepend.Execute
@@ -109,12 +110,11 @@ Public Class CRemoteFunctionDepend
 
 		'Im Proxy direkt aufrufen
 		Dim lExecuteValue As ICS.Libraries.ProcessModel.CProcessValue = m_Function.Execute(lFuncArgs, m_Environment)
+		DetachArgs(lFuncArgs)
 		If CType(lExecuteValue, CVariantValue).DataType <> TypeCode.Object Then Return Nothing
 
 		Dim lValue As Object = Nothing
 		If Not CType(lExecuteValue, CVariantValue).GetValue(lValue) Then Return Nothing
-
-		DetachArgs(lFuncArgs)
 
 		Return lValue
 	End Function
