@@ -148,17 +148,17 @@ Public Class CDtmActiveXInterface
 
     End Sub
 
-    Private Function GetProgId(ByVal aMethod As System.Reflection.MethodBase) As String
+    Private Function GetMethodName(ByVal aMethod As System.Reflection.MethodBase) As String
 
         If (Not aMethod.DeclaringType Is Nothing) Then
-            GetProgId = aMethod.DeclaringType.Name
+            GetMethodName = aMethod.DeclaringType.Name
         Else
-            GetProgId = "<unknown>"
+            GetMethodName = "<unknown>"
         End If
 
         ' For example, a method Init on CDtmActiveXInterface gives "CDtmActiveXInterface.Init". A
         ' method without a declaring type gives "<unknown>.Init".
-        GetProgId = GetProgId + "." + aMethod.Name
+        GetMethodName = GetMethodName + "." + aMethod.Name
 
     End Function
 
@@ -189,7 +189,7 @@ Public Class CDtmActiveXInterface
 
             ' The fallback writes no parameters. For example: "<title>:
             ' CDtmActiveXInterface.PrepareToRelease  enters method ".
-            Trace.WriteLine(GetAssemblyTitle(aMethod) + ": " + GetProgId(aMethod) + "  enters method ")
+            Trace.WriteLine(GetAssemblyTitle(aMethod) + ": " + GetMethodName(aMethod) + "  enters method ")
 
         End If
 
@@ -203,7 +203,7 @@ Public Class CDtmActiveXInterface
 
         Else
 
-            Trace.WriteLine(GetAssemblyTitle(aMethod) + ": " + GetProgId(aMethod) + "  leaves method ")
+            Trace.WriteLine(GetAssemblyTitle(aMethod) + ": " + GetMethodName(aMethod) + "  leaves method ")
         End If
 
     End Sub
@@ -214,7 +214,7 @@ Public Class CDtmActiveXInterface
         If (Not m_Tracer.TraceService Is Nothing) Then
             m_Tracer.ReportException(aEx, aMethod)
         Else
-            Trace.WriteLine(GetAssemblyTitle(aMethod) + ": " + GetProgId(aMethod) + " ERROR Exception: " + aEx.Message)
+            Trace.WriteLine(GetAssemblyTitle(aMethod) + ": " + GetMethodName(aMethod) + " ERROR Exception: " + aEx.Message)
         End If
 
     End Sub
@@ -224,7 +224,7 @@ Public Class CDtmActiveXInterface
         If (Not m_Tracer.TraceService Is Nothing) Then
             m_Tracer.ReportMessage(aMethod, aMessage, "", aSeverity)
         Else
-            Trace.WriteLine(GetAssemblyTitle(aMethod) + ": " + GetProgId(aMethod) + " " + aMessage)
+            Trace.WriteLine(GetAssemblyTitle(aMethod) + ": " + GetMethodName(aMethod) + " " + aMessage)
         End If
 
     End Sub
@@ -462,10 +462,10 @@ Public Class CDtmActiveXInterface
     Public Overridable Function Init(ByVal invokeId As String, ByVal functionCall As String, ByVal dtm As IDtm) As Boolean Implements IDtmActiveXControl.Init
         Try
             ' Obtain remoting name of root stub on device's transceiver no matter how this dtm lives in this application.
-            Dim aDataServer As IGUIDataServer = ConnectDataServer(dtm)
+            Dim dataServer As IGUIDataServer = ConnectDataServer(dtm)
             Dim remoteDtm As CDtmInterface = dtm
 
-            Return InitDtmGUIControl(invokeId, functionCall, aDataServer, remoteDtm.Tracer)
+            Return InitDtmGUIControl(invokeId, functionCall, dataServer, remoteDtm.Tracer)
 
         Catch ex As Exception
             TracerReportException(ex, MethodInfo.GetCurrentMethod)
@@ -477,7 +477,7 @@ Public Class CDtmActiveXInterface
         End Try
     End Function
 
-    Private Sub PrepareToReleaseTimerEvent(ByVal myObject As Object, ByVal myEventArgs As EventArgs)
+    Private Sub PrepareToReleaseTimerEvent(ByVal sender As Object, ByVal e As EventArgs)
 
         ' The timer is stopped first so that its tick runs Terminate only once.
         If Not m_ctrlPrepareToReleaseTimer Is Nothing Then m_ctrlPrepareToReleaseTimer.Stop()

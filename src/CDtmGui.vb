@@ -242,11 +242,11 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ''' </summary>
     Private Sub GetStatusBarConnectionData(ByVal aStatusBar As IGUIStatusBar)
 
-        Dim cOrigin As String = ":" & Environment.NewLine
+        Dim cHeadingSeparator As String = ":" & Environment.NewLine
 
         Dim panelConnectionState As Controls.StatusBar.CPanel
 
-        Dim cToolTipLine1 As String = Me.m_DataServer.GetLanguageText("GuiSbCnsStateToolTip") & cOrigin
+        Dim cToolTipLine1 As String = Me.m_DataServer.GetLanguageText("GuiSbCnsStateToolTip") & cHeadingSeparator
 
         panelConnectionState = aStatusBar.Panel(0)
         If panelConnectionState Is Nothing Then Exit Sub
@@ -299,7 +299,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ''' </summary>
     Private Sub GetStatusBarCommunicationInProgressData(ByVal aStatusBar As IGUIStatusBar)
 
-        Dim cOrigin As String = ":" & Environment.NewLine
+        Dim cHeadingSeparator As String = ":" & Environment.NewLine
 
         Dim panel As Controls.StatusBar.CPanel
 
@@ -311,7 +311,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         CType(panel.ConfiguredStates(0), Controls.StatusBar.CState).ToolTipText = toolTipLine1
 
         CType(panel.ConfiguredStates(1), Controls.StatusBar.CState).ToolTipText = toolTipLine1 _
-            & cOrigin & Me.m_DataServer.GetLanguageText("GuiSbCipsInProgressToolTip")
+            & cHeadingSeparator & Me.m_DataServer.GetLanguageText("GuiSbCipsInProgressToolTip")
     End Sub
 
     ''' <summary>
@@ -320,11 +320,11 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ''' </summary>
     Private Sub GetStatusBarDataSourceData(ByVal aStatusBar As IGUIStatusBar)
 
-        Dim cOrigin As String = ":" & Environment.NewLine
+        Dim cHeadingSeparator As String = ":" & Environment.NewLine
 
         Dim panel As Controls.StatusBar.CPanel
 
-        Dim toolTipLine1 As String = Me.m_DataServer.GetLanguageText("GuiSbDssStateToolTip") & cOrigin
+        Dim toolTipLine1 As String = Me.m_DataServer.GetLanguageText("GuiSbDssStateToolTip") & cHeadingSeparator
 
         panel = aStatusBar.Panel(2)
         If panel Is Nothing Then Exit Sub
@@ -391,11 +391,11 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ''' </summary>
     Private Sub GetStatusBarInstanceDataSet(ByVal aStatusBar As IGUIStatusBar)
 
-        Dim cOrigin As String = ":" & Environment.NewLine
+        Dim cHeadingSeparator As String = ":" & Environment.NewLine
 
         Dim panel As Controls.StatusBar.CPanel
 
-        Dim toolTipLine1 As String = Me.m_DataServer.GetLanguageText("GuiSbIdsStateToolTip") & cOrigin
+        Dim toolTipLine1 As String = Me.m_DataServer.GetLanguageText("GuiSbIdsStateToolTip") & cHeadingSeparator
 
         panel = aStatusBar.Panel(3)
         If panel Is Nothing Then Exit Sub
@@ -433,7 +433,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ''' </summary>
     Private Sub GetStatusBarModifiedInDevice(ByVal aStatusBar As IGUIStatusBar)
 
-        Dim cOrigin As String = ":" & Environment.NewLine
+        Dim cHeadingSeparator As String = ":" & Environment.NewLine
 
         Dim panel As Controls.StatusBar.CPanel
 
@@ -445,7 +445,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         CType(panel.ConfiguredStates(0), Controls.StatusBar.CState).ToolTipText = toolTipLine1
 
         CType(panel.ConfiguredStates(1), Controls.StatusBar.CState).ToolTipText = toolTipLine1 _
-            & cOrigin & Me.m_DataServer.GetLanguageText("GuiSbMidModifiedInDeviceToolTip")
+            & cHeadingSeparator & Me.m_DataServer.GetLanguageText("GuiSbMidModifiedInDeviceToolTip")
     End Sub
 
     ''' <summary>
@@ -453,7 +453,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ''' </summary>
     Private Sub GetStatusBarDirectMode(ByVal aStatusBar As IGUIStatusBar)
 
-        Dim cOrigin As String = ":" & Environment.NewLine
+        Dim cHeadingSeparator As String = ":" & Environment.NewLine
 
         Dim panel As Controls.StatusBar.CPanel
 
@@ -465,7 +465,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         CType(panel.ConfiguredStates(0), Controls.StatusBar.CState).ToolTipText = toolTipLine1
 
         CType(panel.ConfiguredStates(1), Controls.StatusBar.CState).ToolTipText = toolTipLine1 _
-            & cOrigin & Me.m_DataServer.GetLanguageText("GuiSbDmsDirectModeActiveToolTip")
+            & cHeadingSeparator & Me.m_DataServer.GetLanguageText("GuiSbDmsDirectModeActiveToolTip")
     End Sub
 
     ''' <summary>
@@ -486,7 +486,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ''' </summary>
     Private Sub GetStatusBarUserRoleData(ByVal aStatusBar As IGUIStatusBar)
 
-        Dim cOrigin As String = ":" & Environment.NewLine
+        Dim cHeadingSeparator As String = ":" & Environment.NewLine
 
         Dim panel As Controls.StatusBar.CPanel
 
@@ -892,10 +892,10 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
                 ' Only the button at index 1 is read. A shorter array, or another type at that
                 ' index, throws.
                 Dim EventParams() As Object = CType(aEventParameter, Object())
-                Dim aActionAreaButton As ActionAreaButton = _
+                Dim actionButton As ActionAreaButton = _
                     DirectCast(EventParams(1), ActionAreaButton)
 
-                Me.ActionUpdateGUI(aActionAreaButton)
+                Me.ActionUpdateGUI(actionButton)
 
             Case IGUIObserver.GuiManEventType.ControlUpdate
                 actX.UpdateGUIControl(False)
@@ -1172,14 +1172,14 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         ' process. A FdtForeignLockHasNotBeenReleased event will be 
         ' sent to the Mediator in case it sets the HMI's Device datasets 
         ' to invalid and apply to the device is allowed.
-        Dim InstanceDataSetInvalid As Boolean
+        Dim InstanceDataSetValidModified As Boolean
         Dim InstanceDataSetInitialInvalid As Boolean
 
-        InstanceDataSetInvalid = _
+        InstanceDataSetValidModified = _
                    m_DataState.InstanceDataSetState = InstanceDataSetStates.ValidModified
         InstanceDataSetInitialInvalid = _
                     m_DataState.InstanceDataSetState = InstanceDataSetStates.InitialInvalidModified
-        Dim instanceDataSetModified As Boolean = InstanceDataSetInvalid Or _
+        Dim instanceDataSetModified As Boolean = InstanceDataSetValidModified Or _
                                                 InstanceDataSetInitialInvalid
         Dim isDeviceDatasource As Boolean = m_DataServer.IsDeviceDataSource()
 
@@ -1230,7 +1230,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         Dim guiControl As IGUIControl
         Dim ApplyDataSetValid As Boolean
         Dim ApplyDataSetModified As Boolean
-        Dim ParameterState As ParameterState
+        Dim dataSetState As ParameterState
 
         guiControl = Me.m_GuiControlState.GuiControl
         If guiControl Is Nothing Then
@@ -1255,9 +1255,9 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
 
             Dim rootGroup As IGUINavigationNode
 
-            ParameterState = guiControl.GetGUIDataSetState
+            dataSetState = guiControl.GetGUIDataSetState
             ' Valid is a bit flag in ParameterState; other bits may be set too.
-            ApplyDataSetValid = ((ParameterState And ParameterState.Valid) <> 0)
+            ApplyDataSetValid = ((dataSetState And ParameterState.Valid) <> 0)
 
             rootGroup = m_Mirror.GetRootGroupOfFunction(guiControl.FunctionId)
             ' The root group of the function must exist; IsModified is called on it without a

@@ -18,7 +18,7 @@ Public Class CRemoteCommunication
 #Region "Events"
 	Public Shadows Event OnDisconnect(ByVal aComm As ICommunicationRemote) Implements ICommunicationRemote.OnDisconnect
 	Public Event ErrorAsyncEvent As CommunicationResultEventHandler Implements ICommunicationRemote.ErrorAsync
-	Private Event CreateEventCache As ICommunicationRemote.CreateEventStreamEventHandler Implements ICommunicationRemote.CreateEventStream
+	Private Event CreateEventStreamEvent As ICommunicationRemote.CreateEventStreamEventHandler Implements ICommunicationRemote.CreateEventStream
 	Public Event WriteAsyncEvent As CommunicationResultEventHandler Implements ICommunicationRemote.WriteAsync
 	Public Event ReadAsyncEvent As ReadResultEventHandler Implements ICommunicationRemote.ReadAsync
 #End Region
@@ -161,7 +161,7 @@ Public Class CRemoteCommunication
 	''' Set this to a UI control to have events raised on its thread. Left as Nothing, events are
 	''' raised on the thread that delivers them.
 	''' </summary>
-	Public Property invokeControl() As Control Implements ICommunicationRemote.SyncControl
+	Public Property SyncControl() As Control Implements ICommunicationRemote.SyncControl
 		Get
 			Return m_ICSyncControl
 		End Get

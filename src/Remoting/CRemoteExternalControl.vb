@@ -16,8 +16,8 @@ Public Class CRemoteExternalControl
 	End Sub
 
 	Private Function CreateFunctionDepend() As CRemoteFunctionDepend
-		Dim lRemoteFuncApp As New CRemoteFunctionDepend(Me)
-		If lRemoteFuncApp.CreateRemote Then Return lRemoteFuncApp
+		Dim lRemoteFunctionDepend As New CRemoteFunctionDepend(Me)
+		If lRemoteFunctionDepend.CreateRemote Then Return lRemoteFunctionDepend
 		Return Nothing
 	End Function
 

@@ -23,29 +23,29 @@ Namespace Remoting
         ''' GetRootGroupOfFunction can return Nothing.
         ''' </summary>
         Private Function CreateNavigationNode(ByVal astrFuncId As String, ByVal astrGroupId As String) As CRemoteNavigationNode
-            Dim lCreator As New CRemoteNavigationNode(Me)
+            Dim lNode As New CRemoteNavigationNode(Me)
 
-            If lCreator.CreateRemote(astrFuncId, astrGroupId) Then
-                Return lCreator
+            If lNode.CreateRemote(astrFuncId, astrGroupId) Then
+                Return lNode
             Else
                 Return Nothing
             End If
         End Function
         Private Function CreateAppEnvironment() As CRemoteAppEnvironment
-            Dim lCreator As New CRemoteAppEnvironment(Me)
+            Dim lEnv As New CRemoteAppEnvironment(Me)
 
             ' A failed CreateRemote gives Nothing, not a half-built proxy.
-            If lCreator.CreateRemote() Then
-                Return lCreator
+            If lEnv.CreateRemote() Then
+                Return lEnv
             Else
                 Return Nothing
             End If
         End Function
         Private Function CreateParameter(ByVal astrName As String) As CRemoteParameter
-            Dim lCreator As New CRemoteParameter(Me)
+            Dim lParam As New CRemoteParameter(Me)
 
-            If lCreator.CreateRemote(astrName) Then
-                Return lCreator
+            If lParam.CreateRemote(astrName) Then
+                Return lParam
             Else
                 Return Nothing
             End If

@@ -54,9 +54,9 @@ Namespace Remoting
         End Function
 
         Private Function CreateExternalControl() As CRemoteExternalControl
-            Dim lecontrol As New CRemoteExternalControl(Me)
-            If lecontrol.CreateRemote() Then
-                Return lecontrol
+            Dim lExternalControl As New CRemoteExternalControl(Me)
+            If lExternalControl.CreateRemote() Then
+                Return lExternalControl
             Else
                 Return Nothing
             End If
@@ -469,9 +469,9 @@ Namespace Remoting
         End Sub
 
         Private Function CreateExternalControl() As CRemoteExternalControl
-            Dim lecontrol As New CRemoteExternalControl(Me)
-            If lecontrol.CreateRemote() Then
-                Return lecontrol
+            Dim lExternalControl As New CRemoteExternalControl(Me)
+            If lExternalControl.CreateRemote() Then
+                Return lExternalControl
             Else
                 Return Nothing
             End If
