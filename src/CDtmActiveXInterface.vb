@@ -285,7 +285,6 @@ Public Class CDtmActiveXInterface
         Dim mirror As Remoting.CRemoteDataServer
 
         ' start remoting service
-        rsstate = CRemoteService.rsState.rsNotStarted
         remoteService = CreateRemoteService()
         rsstate = StartRemoteService(remoteService, remoteDtm)
 
@@ -504,16 +503,14 @@ Public Class CDtmActiveXInterface
                     Exit Function
                 End If
 
-                If Not CBool(ExitDtmGUIControl()) Then
+                If Not ExitDtmGUIControl() Then
                     PrepareToRelease = False
                     Exit Function
                 End If
-
-                PrepareToRelease = True
             End If
         Catch ex As Exception
             PrepareToRelease = False
-            TracerReportException(ex, System.Reflection.MethodInfo.GetCurrentMethod)
+            TracerReportException(ex, MethodInfo.GetCurrentMethod)
         Finally
             TracerLeaveMethod(PrepareToRelease, MethodInfo.GetCurrentMethod)
         End Try

@@ -26,11 +26,8 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     Private m_AsyncCallQueue As CDelegateAsyncCallQueue = Nothing
     Private m_SyncCallQueue As CDelegateSyncCallQueue = Nothing
 
-    Private m_TriggerUpdateID As String = Guid.NewGuid.ToString()
-
     ''' <summary>
-    ''' actX must also be an IGUIControl and a CGUIMediator, or the casts throw
-    ''' InvalidCastException. Both call queues marshal through actX.SynchronizeInvoke.
+    ''' Both call queues marshal through actX.SynchronizeInvoke.
     ''' </summary>
     Public Sub New(ByVal aDataServer As IGUIDataServer, ByVal aTracer As CMethodTracer, ByVal actX As CDtmActiveXInterface)
         MyBase.New()
@@ -48,7 +45,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         m_AsyncCallQueue = New CDelegateAsyncCallQueue(AddressOf actX.SynchronizeInvoke)
         m_SyncCallQueue = New CDelegateSyncCallQueue(AddressOf actX.SynchronizeInvoke)
 
-        MyBase.IGUIColleague_Mediator = CType(actX, CGUIMediator)
+        MyBase.IGUIColleague_Mediator = actX
 
     End Sub
 
@@ -100,23 +97,17 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ' SYNCHRONIZED
     Private Sub DoApplyToDataSource()
 
-        Dim isDeviceDatasource As Boolean = m_DataServer.IsDeviceDataSource()
-        Dim performForeignActionSet As Boolean = True
-
-        If performForeignActionSet Then
-
-            Dim guiControl As IGUIControl = m_GuiControlState.GuiControl
-            If guiControl IsNot Nothing Then
-                m_DataServer.SetDataSetModified(guiControl.FunctionId)
-                m_Mirror.StopRecording(guiControl.InvokeId, _
-                                       True, _
-                                       False)
-            End If
-
-            m_DataServer.DoSaveRequest()
-
-            DtmGUIEvent(IGUIObserver.GuiManEventType.Apply)
+        Dim guiControl As IGUIControl = m_GuiControlState.GuiControl
+        If guiControl IsNot Nothing Then
+            m_DataServer.SetDataSetModified(guiControl.FunctionId)
+            m_Mirror.StopRecording(guiControl.InvokeId, _
+                                   True, _
+                                   False)
         End If
+
+        m_DataServer.DoSaveRequest()
+
+        DtmGUIEvent(IGUIObserver.GuiManEventType.Apply)
     End Sub
 
     ' SYNCHRONIZED
@@ -251,42 +242,42 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         panelConnectionState = aStatusBar.Panel(0)
         If panelConnectionState Is Nothing Then Exit Sub
 
-        With CType(panelConnectionState.ConfiguredStates(0), Controls.StatusBar.CState)
+        With panelConnectionState.ConfiguredStates(0)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbCnsNoneTxt")
             .ToolTipText = cToolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbCnsNoneToolTip")
         End With
-        With CType(panelConnectionState.ConfiguredStates(1), Controls.StatusBar.CState)
+        With panelConnectionState.ConfiguredStates(1)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbCnsConnectingTxt")
             .ToolTipText = cToolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbCnsConnectingToolTip")
         End With
-        With CType(panelConnectionState.ConfiguredStates(2), Controls.StatusBar.CState)
+        With panelConnectionState.ConfiguredStates(2)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbCnsValidatingTxt")
             .ToolTipText = cToolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbCnsValidatingToolTip")
         End With
-        With CType(panelConnectionState.ConfiguredStates(3), Controls.StatusBar.CState)
+        With panelConnectionState.ConfiguredStates(3)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbCnsValidConnectedTxt")
             .ToolTipText = cToolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbCnsValidConnectedToolTip")
         End With
-        With CType(panelConnectionState.ConfiguredStates(4), Controls.StatusBar.CState)
+        With panelConnectionState.ConfiguredStates(4)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbCnsInvalidConnectedTxt")
             .ToolTipText = cToolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbCnsInvalidConnectedToolTip")
         End With
-        With CType(panelConnectionState.ConfiguredStates(5), Controls.StatusBar.CState)
+        With panelConnectionState.ConfiguredStates(5)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbCnsDisconnectingTxt")
             .ToolTipText = cToolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbCnsDisconnectingToolTip")
         End With
-        With CType(panelConnectionState.ConfiguredStates(6), Controls.StatusBar.CState)
+        With panelConnectionState.ConfiguredStates(6)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbCnsDisconnectedTxt")
             .ToolTipText = cToolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbCnsDisconnectedToolTip")
         End With
-        With CType(panelConnectionState.ConfiguredStates(7), Controls.StatusBar.CState)
+        With panelConnectionState.ConfiguredStates(7)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbCnsDisturbedTxt")
             .ToolTipText = cToolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbCnsDisturbedToolTip")
@@ -308,9 +299,9 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         panel = aStatusBar.Panel(1)
         If panel Is Nothing Then Exit Sub
 
-        CType(panel.ConfiguredStates(0), Controls.StatusBar.CState).ToolTipText = toolTipLine1
+        panel.ConfiguredStates(0).ToolTipText = toolTipLine1
 
-        CType(panel.ConfiguredStates(1), Controls.StatusBar.CState).ToolTipText = toolTipLine1 _
+        panel.ConfiguredStates(1).ToolTipText = toolTipLine1 _
             & cHeadingSeparator & Me.m_DataServer.GetLanguageText("GuiSbCipsInProgressToolTip")
     End Sub
 
@@ -329,57 +320,57 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         panel = aStatusBar.Panel(2)
         If panel Is Nothing Then Exit Sub
 
-        With CType(panel.ConfiguredStates(0), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(0)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssNoneTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssNoneToolTip")
         End With
-        With CType(panel.ConfiguredStates(1), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(1)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssInitialTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssInitialToolTip")
         End With
-        With CType(panel.ConfiguredStates(2), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(2)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssInitialLockedTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssInitialLockedToolTip")
         End With
-        With CType(panel.ConfiguredStates(3), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(3)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssDatasetTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssDatasetToolTip")
         End With
-        With CType(panel.ConfiguredStates(4), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(4)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssDatasetLockedTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssDatasetLockedToolTip")
         End With
-        With CType(panel.ConfiguredStates(5), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(5)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssDeviceTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssDeviceToolTip")
         End With
-        With CType(panel.ConfiguredStates(6), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(6)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssDeviceLockedTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssDeviceLockedToolTip")
         End With
-        With CType(panel.ConfiguredStates(7), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(7)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssDatasetDeviceTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssDatasetDeviceToolTip")
         End With
-        With CType(panel.ConfiguredStates(8), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(8)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssDatasetLockedDeviceTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssDatasetLockedDeviceToolTip")
         End With
-        With CType(panel.ConfiguredStates(9), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(9)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssDatasetDeviceLockedTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssDatasetDeviceLockedToolTip")
         End With
-        With CType(panel.ConfiguredStates(10), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(10)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbDssDatasetLockedDeviceLockedTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbDssDatasetLockedDeviceLockedToolTip")
@@ -400,27 +391,27 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         panel = aStatusBar.Panel(3)
         If panel Is Nothing Then Exit Sub
 
-        With CType(panel.ConfiguredStates(0), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(0)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbIdsNoneTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbIdsNoneToolTip")
         End With
-        With CType(panel.ConfiguredStates(1), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(1)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbIdsInitialTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbIdsInitialToolTip")
         End With
-        With CType(panel.ConfiguredStates(2), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(2)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbIdsAllDataLoadedTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbIdsAllDataLoadedToolTip")
         End With
-        With CType(panel.ConfiguredStates(3), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(3)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbIdsValidModifiedTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbIdsValidModifiedToolTip")
         End With
-        With CType(panel.ConfiguredStates(4), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(4)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbIdsInvalidModifiedTxt")
             .ToolTipText = toolTipLine1 _
                 & Me.m_DataServer.GetLanguageText("GuiSbIdsInvalidModifiedToolTip")
@@ -442,9 +433,9 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         panel = aStatusBar.Panel(4)
         If panel Is Nothing Then Exit Sub
 
-        CType(panel.ConfiguredStates(0), Controls.StatusBar.CState).ToolTipText = toolTipLine1
+        panel.ConfiguredStates(0).ToolTipText = toolTipLine1
 
-        CType(panel.ConfiguredStates(1), Controls.StatusBar.CState).ToolTipText = toolTipLine1 _
+        panel.ConfiguredStates(1).ToolTipText = toolTipLine1 _
             & cHeadingSeparator & Me.m_DataServer.GetLanguageText("GuiSbMidModifiedInDeviceToolTip")
     End Sub
 
@@ -462,9 +453,9 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         panel = aStatusBar.Panel(5)
         If panel Is Nothing Then Exit Sub
 
-        CType(panel.ConfiguredStates(0), Controls.StatusBar.CState).ToolTipText = toolTipLine1
+        panel.ConfiguredStates(0).ToolTipText = toolTipLine1
 
-        CType(panel.ConfiguredStates(1), Controls.StatusBar.CState).ToolTipText = toolTipLine1 _
+        panel.ConfiguredStates(1).ToolTipText = toolTipLine1 _
             & cHeadingSeparator & Me.m_DataServer.GetLanguageText("GuiSbDmsDirectModeActiveToolTip")
     End Sub
 
@@ -477,7 +468,7 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         Dim panel As Controls.StatusBar.CPanel = aStatusBar.Panel(6)
         If panel Is Nothing Then Exit Sub
 
-        CType(panel.ConfiguredStates(0), Controls.StatusBar.CState).ToolTipText = toolTipLine1
+        panel.ConfiguredStates(0).ToolTipText = toolTipLine1
     End Sub
 
     ''' <summary>
@@ -486,8 +477,6 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
     ''' </summary>
     Private Sub GetStatusBarUserRoleData(ByVal aStatusBar As IGUIStatusBar)
 
-        Dim cHeadingSeparator As String = ":" & Environment.NewLine
-
         Dim panel As Controls.StatusBar.CPanel
 
         Dim toolTipLine1 As String = Me.m_DataServer.GetLanguageText("GuiSbUsrStateToolTip")
@@ -495,27 +484,27 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
         panel = aStatusBar.Panel(7)
         If panel Is Nothing Then Exit Sub
 
-        With CType(panel.ConfiguredStates(0), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(0)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbUsrObserverTxt")
             .ToolTipText = toolTipLine1
         End With
-        With CType(panel.ConfiguredStates(1), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(1)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbUsrOperatorTxt")
             .ToolTipText = toolTipLine1
         End With
-        With CType(panel.ConfiguredStates(2), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(2)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbUsrMaintenanceTxt")
             .ToolTipText = toolTipLine1
         End With
-        With CType(panel.ConfiguredStates(3), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(3)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbUsrPlanningEngineerTxt")
             .ToolTipText = toolTipLine1
         End With
-        With CType(panel.ConfiguredStates(4), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(4)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbUsrAdministratorTxt")
             .ToolTipText = toolTipLine1
         End With
-        With CType(panel.ConfiguredStates(5), Controls.StatusBar.CState)
+        With panel.ConfiguredStates(5)
             .Text = Me.m_DataServer.GetLanguageText("GuiSbUsrOEMTxt")
             .ToolTipText = toolTipLine1
         End With

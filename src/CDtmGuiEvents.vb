@@ -26,20 +26,18 @@ Public Class CDtmGuiEvents
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New()
-        With GetType(GuiManEventType)
-            Dim lEnumCount As Integer = System.Enum.GetValues(GetType(GuiManEventType)).Length
-            ' ReDim takes the upper bound, so N enum members give N + 1 slots. With 4 members
-            ' the indices run from 0 to 4. Enum values are used directly as indices, so every
-            ' member's value must lie within that range.
-            ReDim m_ForcedAsyncGuiEvent(lEnumCount)
+        Dim lEnumCount As Integer = System.Enum.GetValues(GetType(GuiManEventType)).Length
+        ' ReDim takes the upper bound, so N enum members give N + 1 slots. With 4 members
+        ' the indices run from 0 to 4. Enum values are used directly as indices, so every
+        ' member's value must lie within that range.
+        ReDim m_ForcedAsyncGuiEvent(lEnumCount)
 
-            For Each lGuiEvent As GuiManEventType In System.Enum.GetValues(GetType(GuiManEventType))
-                ' By default the trander should be synchronous. Initially it is still asynchronous. So synchronously transfering
-                ' these events forces to use asynchronous directly at the beginning. This avoids the retransfer of events which do not
-                ' need to be synchronously transfered.
-                SetForcedAsyncRequired(lGuiEvent)
-            Next
-        End With
+        For Each lGuiEvent As GuiManEventType In System.Enum.GetValues(GetType(GuiManEventType))
+            ' By default the trander should be synchronous. Initially it is still asynchronous. So synchronously transfering
+            ' these events forces to use asynchronous directly at the beginning. This avoids the retransfer of events which do not
+            ' need to be synchronously transfered.
+            SetForcedAsyncRequired(lGuiEvent)
+        Next
     End Sub
 #End Region
 

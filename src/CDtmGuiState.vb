@@ -28,7 +28,6 @@ Public Class CDtmGuiState
     ''' </summary>
     ''' <remarks></remarks>
     Private m_bIsInitialized As Boolean
-    Private m_OperationPhase As RTDtmOperationPhase
 #End Region
 
 #Region "CTor's"

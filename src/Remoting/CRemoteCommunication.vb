@@ -95,7 +95,7 @@ Public Class CRemoteCommunication
 		SyncLock m_Communications
 			If Not m_Communications.Contains(m_strKey) Then Exit Sub
 			Dim lComm As CRemoteCommunication = CType(m_Communications(m_strKey), CRemoteCommunication)
-			CType(lComm, CRemoteObject).IDisposable_Dispose()
+			lComm.IDisposable_Dispose()
 			m_Communications.Remove(m_strKey)
 		End SyncLock
 	End Sub

@@ -49,7 +49,7 @@ Public Class CRemoteFunctionDepend
 		' $AttachArgs response. Unknown methods report True.
 		Select Case aMessageStream.StringItem("$Method")
 			Case "$DetachArgs"
-				Return Business.Remoting.CRemoteFunctionDepend.PackArgs(CType(m_FuncArgs, IFunctionArgument()), aMessageStream)
+				Return Business.Remoting.CRemoteFunctionDepend.PackArgs(m_FuncArgs, aMessageStream)
 		End Select
 		Return True
 	End Function
