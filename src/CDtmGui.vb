@@ -515,12 +515,12 @@ Public Class CDtmGui : Inherits CGUILessColleague : Implements IGUIObserver
 #Region " DtmGui: IGUIColleague Overrides "
 
     ''' <summary>
-    ''' Only event id 47 causes a control update; every other id is reported as succeeded without
-    ''' any action.
+    ''' Only the value-changed event causes a control update; every other id is reported as
+    ''' succeeded without any action.
     ''' </summary>
     Protected Overrides Function IGUIColleague_UpdateGUI(ByVal aEventData As CGUIEventData) As CGUIEventData.eResult
 
-        If aEventData.EventId <> 47 Then
+        If aEventData.EventId <> Controls.CGUIControl.ValueChangedEventId Then
             Return CGUIEventData.eResult.Succeeded
         End If
 
